@@ -78,7 +78,7 @@ Public Class Form1
         If (CompareSortedWords() < 60) Then
             Call WriteFileSPC("errlyr", "*Compare<60*", "")
             Environment.ExitCode = 911
-            End
+            Environment.Exit(Environment.ExitCode)
         End If
         Ris = BeccaLaDiff() : If (Ris <> 0) Then Stop
         LblStatus.Text = "TimeDiff: " & Format(gTimeDiff)

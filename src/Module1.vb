@@ -91,7 +91,7 @@ Module Module1
                 WriteFileSPC("er", "Tok> " & ex.Message, "")
                 System.Environment.ExitCode = 901
                 Console.WriteLine("er - Tok:" & ex.Message)
-                End
+                Environment.Exit(Environment.ExitCode)
 
             End Try
             gVTTi = args(1)
@@ -99,7 +99,7 @@ Module Module1
             If wVTT = "" Then
                 WriteFileSPC("er", "VTT missing", "")
                 System.Environment.ExitCode = 900
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
             LoadVTT(wVTT)
 
@@ -114,7 +114,7 @@ Module Module1
                 If Mid(wYN, 1, 7) = "**err**" Then
                     WriteFileSPC("er", Mid(wYN, 8), "")
                     System.Environment.ExitCode = 900
-                    End
+                    Environment.Exit(Environment.ExitCode)
                 End If
 
                 Dim cic2 As ClsSpfAlb = Nothing 'incidi il miglior cic del secondo ordine
@@ -143,7 +143,7 @@ Module Module1
             If Mid(wYN, 1, Len("**errlyr**")) = "**errlyr**" Then
                 WriteFileSPC("erlyr", Mid(wYN, Len("**errlyr**") + 1), "")
                 System.Environment.ExitCode = 902
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
             wYN = UpdateLyrics()
             ' Any non-zero result exits with 904, including -800 for an error flag and -801 for
@@ -151,20 +151,20 @@ Module Module1
             If wYN <> 0 Then
                 WriteFileSPC("errlyr", "*Update Lyrics*", "")
                 System.Environment.ExitCode = 904
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
             Dim pCont As Integer = CompareSortedWords()
             If pCont < 60 Then
                 WriteFileSPC("errlyr", "*Compare<60=" & Format(pCont, "#0"), "")
                 System.Environment.ExitCode = 911
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
 
             wYN = BeccaLaDiff()
             If wYN <> 0 Then
                 WriteFileSPC("errlyr", "*Becc Diff*", "")
                 System.Environment.ExitCode = 905
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
             ' Arrays are references, so this names the same rows. SyncRecoSpf later gives gTSpf a
             ' new array through ReDim Preserve, so tSpfNo keeps the row times after the offset
@@ -182,7 +182,7 @@ Module Module1
                 If wYN < 0 Then
                     WriteFileSPC("errlyr", "*Sync 2 Lyr*", "")
                     System.Environment.ExitCode = 906
-                    End
+                    Environment.Exit(Environment.ExitCode)
                 End If
                 If wYN > 0 Then
                     ' Every four unsynced words add one penalty point through integer division: 10
@@ -210,7 +210,7 @@ Module Module1
             If WriteTbSPF() < 0 Then
                 WriteFileSPC("er", "*Write Tb SPF*", "")
                 System.Environment.ExitCode = 907
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
             ' The score is written as five digits, and the payload is the table built by
             ' WriteTbSPF.
@@ -218,7 +218,7 @@ Module Module1
                 ' A failed write removes spf.vtc so the host does not read a partial result.
                 If System.IO.File.Exists("spf.vtc") Then File.Delete("spf.vtc")
                 System.Environment.ExitCode = 908
-                End
+                Environment.Exit(Environment.ExitCode)
             End If
 
         Catch ex As Exception
@@ -232,7 +232,7 @@ Module Module1
                 Console.ReadLine()
             End If
 
-            End
+            Environment.Exit(Environment.ExitCode)
         End Try
     End Sub
     Public Function syncGetToken() As String
@@ -350,7 +350,7 @@ Module Module1
         Dim vGetDataWeb As String = ""  'Send Request
         Dim myWebResponse As WebResponse = Nothing
         Dim myStreamReader As StreamReader = Nothing
-        Dim url As String = "https://api.spotify.com/v1/search"
+        Dim url As String = If(Environment.GetEnvironmentVariable("KALYR_SEARCH_URL"), "https://api.spotify.com/v1/search")
         Try
             Dim vWWW As String = Trim(WebUtility.UrlEncode(pSearch))
             'Create Request 
@@ -394,7 +394,7 @@ Module Module1
         Dim vGetDataWeb As String = ""  'Send Request
         Dim myWebResponse As System.Net.WebResponse = Nothing
         Dim myStreamReader As IO.StreamReader = Nothing
-        Dim url As String = "https://spotify-lyrics-api-pi.vercel.app/"
+        Dim url As String = If(Environment.GetEnvironmentVariable("KALYR_LYRICS_URL"), "https://spotify-lyrics-api-pi.vercel.app/")
 
         Try
             'Create Request 
