@@ -1,9 +1,6 @@
 ' Stand-in for the two web services KaLyrBridge calls: Spotify's search API (GET /v1/search) and
 ' the line-synced lyrics API (GET /?trackid=ID&format=id3). It answers from a catalogue file, on
 ' 127.0.0.1 only. Start: mono WebStub.exe PORT catalogue.json
-Imports System.Net
-Imports Newtonsoft.Json.Linq
-
 Module WebStub
     Sub Main(ByVal args() As String)
         Dim catalogue As JArray = JObject.Parse(IO.File.ReadAllText(args(1)))("tracks")

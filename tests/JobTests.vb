@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-Imports KaLyrBridge.Module1
 
 ''' <summary>Starts the stand-in in stubs/ once on a free loopback port and points both URL settings at it.</summary>
 Public Class StubServer
@@ -67,17 +64,13 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub LineMode()
-        Dim out As String = RunBridge(Song & "L 30 x 75000")
-        Assert.StartsWith(Code(0, "ok"), out)
-        Assert.Contains(vbCrLf & "020000Every light a wish we sent away" & Chr(1) & Chr(2) & "020000Every " & Sep & "000000light ", out)
-    End Sub
-
-    <Fact>
-    Public Sub AutoModeFallsBackToLinesWhenTooManyWordsAreUnsynced()
-        Dim out As String = RunBridge(Song & "A 0 x 75000")
-        Assert.StartsWith(Code(0, "ok"), out)
-        Assert.Contains(vbCrLf & "020000Every light a wish we sent away" & Chr(1) & Chr(2) & "020000Every " & Sep & "000000light ", out)
+    Public Sub LineModeAndAutoFallbackTimeOnlyEachRowsFirstWord()
+        ' "A" with at most 0 unsynced words falls back to line mode: "Sing it low" has no VTT words.
+        For Each mode As String In {"L 30", "A 0"}
+            Dim out As String = RunBridge(Song & mode & " x 75000")
+            Assert.StartsWith(Code(0, "ok"), out)
+            Assert.Contains(vbCrLf & "020000Every light a wish we sent away" & Chr(1) & Chr(2) & "020000Every " & Sep & "000000light ", out)
+        Next
     End Sub
 
     <Fact>

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Xunit
-Imports KaLyrBridge.Module1
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>The rules the jobs rest on, called on Module1 in the order Main calls them.</summary>
