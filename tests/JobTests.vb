@@ -1,4 +1,3 @@
-
 ''' <summary>Starts the stand-in in stubs/ once on a free loopback port and points both URL settings at it.</summary>
 Public Class StubServer
     Implements IDisposable
@@ -125,7 +124,9 @@ Public Class JobTests
                 Assert.Contains("015000>Paper lanterns rise above the bay " & vbCrLf, frm.TxtLyr.Text)
                 Assert.Contains("008000>(Intro)" & vbCrLf, frm.TxtSpf.Text)
                 frm.BtnWriteLyr.PerformClick()
-                Assert.StartsWith("*+*ok00020 ", New BinaryReader(File.OpenRead("spf.vtc")).ReadString())
+                Using reader As New BinaryReader(File.OpenRead("spf.vtc"))
+                    Assert.StartsWith("*+*ok00020 ", reader.ReadString())
+                End Using
             End Using
         Finally
             Environment.CurrentDirectory = dir
