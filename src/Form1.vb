@@ -9,6 +9,7 @@ Public Class Form1
         Dim idx As Integer
         Dim top As ClsSpfAlb
         LblTrackId.Text = "Track: None"
+        TxtTracks.Text = ""
         strId = GetWebSearch(TxtSearch.Text)
         TxtPageSearch.Text = strId
         ' Option Compare Text makes this test case-insensitive.
@@ -26,6 +27,7 @@ Public Class Form1
                     "Durata: " & Format(Alb.duration_ms) & "  " & Alb.name & "/ pop:" & Format(Alb.popularity) & vbCrLf
                 End If
             Next
+            If (top Is Nothing) Then Exit Sub
             gTrackId = top.id
             gPopSPF = top.popularity
             gNameSPF = top.name

@@ -115,6 +115,11 @@ Public Class JobTests
         Try
             Using frm As New Form1
                 frm.Show()
+                ' Ember Hymn has no lyrics: no track is chosen.
+                frm.TxtSearch.Text = "Ember Hymn"
+                frm.BtnSearch.PerformClick()
+                Assert.Equal("Track: None", frm.LblTrackId.Text)
+                frm.TxtSearch.Text = gSWords
                 frm.BtnSearch.PerformClick()
                 Assert.StartsWith("Track: 3xPaperLanternsMiraVa01", frm.LblTrackId.Text)
                 frm.BtnGetLyr.PerformClick()
