@@ -315,8 +315,8 @@ Module Module1
     Public Function GetWebNew(ByVal pUrl As String, ByVal pTrackId As String, ByVal pFormat As String) As String
         Try
             Dim client As New WebClient
-            client.QueryString.Add("trackid", "4aaQuo0EazVd1XQmiO6Sfj")
-            client.QueryString.Add("format", "id3")
+            client.QueryString.Add("trackid", pTrackId)
+            client.QueryString.Add("format", pFormat)
             Dim strReply As String = client.DownloadString(pUrl)
             Return strReply
         Catch exs As System.Net.WebException
@@ -540,7 +540,7 @@ Module Module1
                 cSec = Val(Left(W, cp - 1))
                 W = Mid(W, cp + 1)
                 If pCifreMs = 1 Then
-                    cMs = Val(Left(Format(Val(W), ""), 1))
+                    cMs = Val(Left(W, 1))
                 Else
                     cMs = Val(W)
                 End If
@@ -588,7 +588,7 @@ Module Module1
                     Else
                         ' Only the first non-label row is recorded, since gFirstRow starts at 0.
                         If gFirstRow = 0 Then gFirstRow = cESp
-                        a = Split(gTSpf(cESp).Text, " ") 'la linea è composta da cic parole
+                        a = Split(Trim(gTSpf(cESp).Text), " ") 'la linea è composta da cic parole
                         For wPar As Long = 0 To UBound(a)
                             If a(wPar).Trim <> "" Then
                                 ReDim Preserve gTSpf(cESp).EL(wPar)

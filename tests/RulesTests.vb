@@ -36,7 +36,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub LyricRowsKeepLabelsDropNotesAndStopForTheDemo()
-        gSL = Lyrics("LINE_SYNCED", "1000|(Chorus two)", "2000|♪", "3000|Go  far away", "60000|Late")
+        gSL = Lyrics("LINE_SYNCED", "1000|(Chorus two)", "2000|♪", "3000|♪ Go  far away", "60000|Late")
         Assert.Equal(0L, UpdateLyrics())
         Assert.Equal(3, UBound(gTSpf))
         Assert.Equal("(Chorus two)", gTSpf(1).EL(0).Text)
