@@ -8,7 +8,7 @@ Module Module1
     ''' One lyric row. Row arrays start at 1 and element 0 is unused. EL holds the words from index
     ''' 0, Time is in milliseconds, and Clr marks a row finished during sync.
     ''' </summary>
-    Public Structure tLyr125
+    Public Structure tLyr
         Dim Voice As Byte
         Dim Clr As Boolean
         Dim Row As Integer
@@ -16,12 +16,12 @@ Module Module1
         Dim TimePre As Long
         Dim Text As String
         Dim Work As Long
-        Dim EL() As tLyrEL125
+        Dim EL() As tLyrEL
     End Structure
     ''' <summary>
     ''' One word of a row. Text keeps a trailing space so that joining the words rebuilds the line.
     ''' </summary>
-    Public Structure tLyrEL125
+    Public Structure tLyrEL
         Dim Clr As Boolean
         Dim Prg As Long
         Dim Time As Long
@@ -32,8 +32,8 @@ Module Module1
     End Structure
     Public gToken As String = ""
     Public gTrackId As String = ""
-    Public gTLyr() As tLyr125
-    Public gTSpf() As tLyr125
+    Public gTLyr() As tLyr
+    Public gTSpf() As tLyr
     Public gPopSPF As Integer = 0
     Public gNameSPF As String = ""
     Public gDurationSPF As Long = 0
@@ -170,7 +170,7 @@ Module Module1
             ' new array through ReDim Preserve, so tSpfNo keeps the row times after the offset
             ' below but before sync. The EL arrays inside stay shared, which is why the fallback
             ' loop resets every word time.
-            Dim tSpfNo As tLyr125() = gTSpf
+            Dim tSpfNo As tLyr() = gTSpf
             For i As Integer = 1 To UBound(gTSpf)
                 gTSpf(i).Time += gTimeDiff
                 ' In line mode the first word carries the shifted row time and the other words
@@ -624,7 +624,7 @@ Module Module1
            AndAlso Right(gTSpf(c).Text.TrimEnd, 1) <> ")" Then
                     tmpFound = False
                     If c < 5 Then
-                        Dim ftmpLyr As tLyr125 = gTLyr(1)
+                        Dim ftmpLyr As tLyr = gTLyr(1)
                         Dim arr As String = Space(100)
                         tmpFound = 0
                         For u1 As Integer = 0 To UBound(gTSpf(c).EL)
@@ -690,7 +690,7 @@ Module Module1
         End If
     End Function
 
-    Public Function GetText(ByVal pT() As tLyr125, ByVal pR As Integer, ByVal pE As Integer, _
+    Public Function GetText(ByVal pT() As tLyr, ByVal pR As Integer, ByVal pE As Integer, _
                      ByVal pNr As Integer) As String
         Dim pText As String = ""
         Dim pcnt As Integer = 0
@@ -785,7 +785,7 @@ NextWord:
         End Try
         Return pCon
     End Function
-    Public Function DisplayLyr(ByVal ptlyr() As tLyr125, ByVal ptxtLyr As RichTextBox) As Integer 'uso solo in debug
+    Public Function DisplayLyr(ByVal ptlyr() As tLyr, ByVal ptxtLyr As RichTextBox) As Integer 'uso solo in debug
         Try
             ptxtLyr.Clear()
             For rw As Integer = 1 To UBound(ptlyr)
