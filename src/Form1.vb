@@ -5,15 +5,15 @@ Public Class Form1
     End Sub
 
     Private Sub BtnSearch_Click(sender As Object, e As EventArgs) Handles BtnSearch.Click
-        Dim strId As String
+        Dim strReply As String
         Dim idx As Integer
         Dim top As ClsSpfAlb
         LblTrackId.Text = "Track: None"
         TxtTracks.Text = ""
-        strId = GetWebSearch(TxtSearch.Text)
-        TxtPageSearch.Text = strId
+        strReply = GetWebSearch(TxtSearch.Text)
+        TxtPageSearch.Text = strReply
         ' Option Compare Text makes this test case-insensitive.
-        If (Mid(strId, 1, 7) <> "**err**") Then
+        If (Mid(strReply, 1, 7) <> "**err**") Then
             idx = 0 : top = Nothing
             For Each Alb As ClsSpfAlb In gSpfSearch.tracks.items
                 If (Alb.type = "track") Then
@@ -57,15 +57,15 @@ Public Class Form1
     End Sub
 
     Private Sub BtnGetLyr_Click(sender As Object, e As EventArgs) Handles BtnGetLyr.Click
-        Dim strId As String = ""
+        Dim strReply As String = ""
 
         ' Lyrics already held in gWebLyr are reused instead of fetched again.
         If (gWebLyr <> "") Then
-            strId = gWebLyr
+            strReply = gWebLyr
         Else
-            strId = GetWebLyrics(gTrackId)
+            strReply = GetWebLyrics(gTrackId)
         End If
-        TxtPageSearch.Text = strId
+        TxtPageSearch.Text = strReply
 
     End Sub
 

@@ -117,18 +117,18 @@ Module Module1
                     Environment.Exit(Environment.ExitCode)
                 End If
 
-                Dim cic2 As ClsSpfAlb = Nothing 'incidi il miglior cic del secondo ordine
+                Dim wBestTrack As ClsSpfAlb = Nothing
                 For Each xItem As ClsSpfAlb In gSpfSearch.tracks.items
                     If xItem.type = "track" Then
-                        cic2 = GetTheBestTrack(xItem, cic2)
+                        wBestTrack = GetTheBestTrack(xItem, wBestTrack)
                     End If
                 Next
-                ' If no track yields lyrics, cic2 stays Nothing and this throws, ending with exit
-                ' code 902.
-                gTrackId = cic2.id
-                gPopSPF = cic2.popularity
-                gNameSPF = cic2.name
-                gDurationSPF = cic2.duration_ms
+                ' If no track yields lyrics, wBestTrack stays Nothing and this throws, ending with
+                ' exit code 902.
+                gTrackId = wBestTrack.id
+                gPopSPF = wBestTrack.popularity
+                gNameSPF = wBestTrack.name
+                gDurationSPF = wBestTrack.duration_ms
             End If
 
             ' A non-empty gWebLyr means the lyrics were fetched during track selection, which also
@@ -468,8 +468,8 @@ Module Module1
         Dim W As String
         Dim Qa, Qb As Integer
         Dim wT As Long
-        Dim wNRowToT As Integer
-        Dim wNetx As Integer = 0  'Id linea (nel caso wNRowToT>1,la seconda sarebbe nLinea+3
+        Dim wNEl As Integer
+        Dim wNRow As Integer = 0  'Id linea
         ' Only underlined text is read. Without <u> tags, gTLyr keeps only its unused element 0.
         If InStr(wVTT, "<u>") > 0 And InStr(wVTT, "</u>") > 0 Then
             For i = 0 To UBound(a)
@@ -484,24 +484,24 @@ Module Module1
                     Qa = InStr(W, "<u>") + 3
                     Qb = InStr(W, "</u>")
                     W = Mid(W, Qa, Qb - Qa) & " "
-                    If wNRowToT = 0 Then  'tempo e linea principale
-                        wNetx += 1
-                        ReDim Preserve gTLyr(wNetx)
-                        gTLyr(wNetx).Time = wT
-                        gTLyr(wNetx).Row = wNetx
+                    If wNEl = 0 Then  'tempo e linea principale
+                        wNRow += 1
+                        ReDim Preserve gTLyr(wNRow)
+                        gTLyr(wNRow).Time = wT
+                        gTLyr(wNRow).Row = wNRow
                     End If
-                    ReDim Preserve gTLyr(wNetx).EL(wNRowToT)
-                    gTLyr(wNetx).EL(wNRowToT).Text = W
-                    gTLyr(wNetx).EL(wNRowToT).Time = wT
-                    gTLyr(wNetx).Text &= W
+                    ReDim Preserve gTLyr(wNRow).EL(wNEl)
+                    gTLyr(wNRow).EL(wNEl).Text = W
+                    gTLyr(wNRow).EL(wNEl).Time = wT
+                    gTLyr(wNRow).Text &= W
                     W = Right(Trim(W), 1)
                     ' The text is split on LF only, so each line still ends in CR. An underline
                     ' that closes the line ends the row; otherwise the next underlined line adds
                     ' the next word to the same row.
                     If Right(RTrim(a(i)), Len("</u>" & vbCr)) = "</u>" & vbCr Then
-                        wNRowToT = 0
+                        wNEl = 0
                     Else
-                        wNRowToT += 1
+                        wNEl += 1
                     End If
                 End If
             Next i
@@ -588,7 +588,7 @@ Module Module1
                     Else
                         ' Only the first non-label row is recorded, since gFirstRow starts at 0.
                         If gFirstRow = 0 Then gFirstRow = cESp
-                        a = Split(Trim(gTSpf(cESp).Text), " ") 'la linea è composta da cic parole
+                        a = Split(Trim(gTSpf(cESp).Text), " ") 'la linea è composta da parole
                         For wPar As Long = 0 To UBound(a)
                             If a(wPar).Trim <> "" Then
                                 ReDim Preserve gTSpf(cESp).EL(wPar)
