@@ -387,7 +387,7 @@ Module Module1
         ' ANSI code page.
         Dim authInfo As String = String.Format("{0}:{1}", userName, userPassword)
         authInfo = Convert.ToBase64String(Encoding.Default.GetBytes(authInfo))
-        request.Headers("Authorization") = Convert.ToString("Basic ") & authInfo
+        request.Headers("Authorization") = "Basic " & authInfo
     End Sub
 
     Public Function GetWebLyrics(ByVal pTrackId As String) As String
@@ -624,17 +624,16 @@ Module Module1
            AndAlso Right(gTSpf(c).Text.TrimEnd, 1) <> ")" Then
                     tmpFound = False
                     If c < 5 Then
-                        Dim ftmpLyr As tLyr = gTLyr(1)
                         Dim arr As String = Space(100)
                         tmpFound = 0
                         For u1 As Integer = 0 To UBound(gTSpf(c).EL)
                             wChDaX = JustXcompare(LCase(Trim(gTSpf(c).EL(u1).Text)))
                             If wChDaX <> "" Then
-                                For u2 As Integer = 0 To UBound(ftmpLyr.EL)
+                                For u2 As Integer = 0 To UBound(gTLyr(1).EL)
                                     ' arr marks matched VTT words with "*" across its 100
                                     ' positions, so a repeated word cannot match twice.
                                     If Mid(arr, u2 + 1, 1) <> "*" Then
-                                        wChDa1 = JustXcompare(LCase(Trim(ftmpLyr.EL(u2).Text)))
+                                        wChDa1 = JustXcompare(LCase(Trim(gTLyr(1).EL(u2).Text)))
                                         If wChDaX = wChDa1 Then
                                             'beccata
                                             Mid(arr, u2 + 1, 1) = "*"
